@@ -428,8 +428,8 @@ Public Class WorkflowActivityService
     Private Sub ProcessActivities()
         Trace.TraceInformation($"Thread {Thread.CurrentThread.Name} Starting to process activities...", Me.GetType.Name)
 
-        Dim evidence As Security.Policy.Evidence
-        evidence = New Security.Policy.Evidence(System.AppDomain.CurrentDomain.Evidence)
+        Dim evidence As System.Security.Policy.Evidence
+        evidence = New System.Security.Policy.Evidence(System.AppDomain.CurrentDomain.Evidence)
 
         Dim setup As New AppDomainSetup
 

@@ -11,7 +11,7 @@ Namespace SolbeLia.CustomWorks.ActivityService.Interfaces
         ''' Called to signify that an activity has started.
         ''' </summary>
         ''' <param name="id">Identifier of the activity task being executed.</param>
-        <OperationContract()> _
+        <OperationContract(IsOneWay:=True)> _
         Sub OnActivityStarted(id As Guid)
 
         ''' <summary>
@@ -19,7 +19,7 @@ Namespace SolbeLia.CustomWorks.ActivityService.Interfaces
         ''' </summary>
         ''' <param name="id">Identifier of the activity task being executed.</param>
         ''' <param name="message">The message to be published.</param>
-        <OperationContract()> _
+        <OperationContract(IsOneWay:=True)> _
         Sub OnActivityProgress(id As Guid, message As String)
 
         ''' <summary>
@@ -29,14 +29,14 @@ Namespace SolbeLia.CustomWorks.ActivityService.Interfaces
         ''' <param name="isMarkedAsCancelled"></param>
         ''' <param name="message">The message to be published.</param>
         ''' <param name="taskVariables"></param>
-        <OperationContract()> _
+        <OperationContract(IsOneWay:=True)> _
         Sub OnActivityCompleted(id As Guid, isMarkedAsCancelled As Boolean, message As String, ByVal taskVariables As System.Collections.Generic.Dictionary(Of String, String))
 
         ''' <summary>
         ''' Called to signify that the activity has aborted.
         ''' </summary>
         ''' <param name="id">Identifier of the activity task being executed.</param>
-        <OperationContract()> _
+        <OperationContract(IsOneWay:=True)> _
         Sub OnActivityAborted(id As Guid)
 
         ''' <summary>
@@ -44,7 +44,7 @@ Namespace SolbeLia.CustomWorks.ActivityService.Interfaces
         ''' </summary>
         ''' <param name="id">Identifier of the activity task being executed.</param>
         ''' <param name="exceptionMessage">Detailed information to publish to the client.</param>
-        <OperationContract()> _
+        <OperationContract(IsOneWay:=True)> _
         Sub OnActivityException(id As Guid, exceptionMessage As String)
 
 #End Region 'Methods
