@@ -57,6 +57,18 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub Broadcast_DropsAListenerWhoseCallbackFails()
+        Dim gone = _fixture.Connect(New Listener)
+        Dim id = gone.RegisterListener()
+        CType(gone, ICommunicationObject).Abort()
+
+        For i = 1 To 2
+            _received.WaitFor($"Completed {_service.EnqueueActivity(ProfilePath, "Greet", Nothing).Id}")
+        Next
+        Assert.False(_service.UnregisterListener(id))
+    End Sub
+
+    <Fact>
     Public Sub LoadProfile_ListsActivities_MissingFileGivesNothing()
         Dim profile = _service.LoadProfile(ProfilePath)
 
