@@ -21,12 +21,9 @@ Namespace SolbeLia.Library.Application
     ''' </summary>
     Public Class ApplicationProfile
 
-        Private Sub New(path As String, root As ProfileSection)
-            Me.Path = path
+        Private Sub New(root As ProfileSection)
             Me.Root = root
         End Sub
-
-        Public ReadOnly Property Path As String
 
         ''' <summary>
         ''' The root section, whose child sections are reached late-bound by their element names.
@@ -34,7 +31,7 @@ Namespace SolbeLia.Library.Application
         Public ReadOnly Property Root As Object
 
         Public Shared Function Load(path As String) As ApplicationProfile
-            Return New ApplicationProfile(path, New ProfileSection(XDocument.Load(path).Root))
+            Return New ApplicationProfile(New ProfileSection(XDocument.Load(path).Root))
         End Function
 
     End Class

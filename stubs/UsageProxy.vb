@@ -18,13 +18,12 @@ End Namespace
 Namespace UsageProxy.CustomWorks6
 
     ''' <summary>
-    ''' Records one task's use from its creation until it is disposed.
+    ''' Records the start and end of one task's use.
     ''' </summary>
     Public Class ActivityServiceTask
         Implements IDisposable
 
         Private ReadOnly _description As String
-        Private ReadOnly _watch As Stopwatch = Stopwatch.StartNew()
 
         Public Sub New(description As String)
             _description = description
@@ -32,7 +31,7 @@ Namespace UsageProxy.CustomWorks6
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            Trace.TraceInformation($"Usage: task ended after {_watch.ElapsedMilliseconds} ms: {_description}")
+            Trace.TraceInformation($"Usage: task ended: {_description}")
         End Sub
 
     End Class
