@@ -39,7 +39,7 @@ Public Class WorkflowActivityService
 
     Public ReadOnly Property IsRunning() As Boolean
         Get
-            Return Not _cts.IsCancellationRequested
+            Return _cts IsNot Nothing AndAlso Not _cts.IsCancellationRequested
         End Get
     End Property
 
@@ -79,6 +79,9 @@ Public Class WorkflowActivityService
         ' configured on 8 cores gives 8, and 4 gives 4. A value below 1 starts no workers.
         Dim threadCount = IIf(My.Settings.WorkerThreads > Environment.ProcessorCount, Environment.ProcessorCount, My.Settings.WorkerThreads)
 
+        ' The workers read the token source, so it exists before they start.
+        _cts = New CancellationTokenSource()
+
         For i = 1 To threadCount
             Dim t As Thread = New Thread(AddressOf Me.ProcessActivities)
             ' Background threads do not keep the process alive if Terminate times out on them.
@@ -89,8 +92,6 @@ Public Class WorkflowActivityService
         Next
 
         ' Start the service host
-        _cts = New CancellationTokenSource()
-
         ' find the sections in the config file
         Dim sectionGroup As System.ServiceModel.Configuration.ServiceModelSectionGroup
         Dim configuration As System.Configuration.Configuration
@@ -498,6 +499,7 @@ Public Class WorkflowActivityService
         If Not Me.disposedValue Then
             If disposing Then
                 ' dispose managed state (managed objects).
+                Terminate()
                 If _cts IsNot Nothing Then
                     _cts.Dispose()
                     _cts = Nothing

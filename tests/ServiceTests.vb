@@ -182,6 +182,13 @@ Public Class ServiceTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub IsRunning_BeforeStart_IsFalse()
+        Using service As New SolbeLia.CustomWorks.ActivityService.WorkflowActivityService()
+            Assert.False(service.IsRunning)
+        End Using
+    End Sub
+
     <Theory>
     <InlineData("Missing", "Activity not found: Missing")>
     <InlineData("Broken", "Unhandled exception occured: ")>
