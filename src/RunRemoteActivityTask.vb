@@ -50,6 +50,8 @@ Public Class RunRemoteActivityTask
         _data = data
         If taskVariables IsNot Nothing Then
             _taskVariableDictionary = New Activities.Api.TaskVariableDictionary(taskVariables)
+        Else
+            _taskVariableDictionary = Nothing
         End If
         Trace.TraceInformation($"Doing work in appdomain {AppDomain.CurrentDomain.FriendlyName}", NameOf(RunRemoteActivityTask))
         ' An abort that arrives before the run starts reports OnAborted without OnStarted.
@@ -110,8 +112,11 @@ Public Class RunRemoteActivityTask
                     Dim commandArgs As New EpdmAddinCommandArguments(_data)
                     args.Add("CommandArguments", commandArgs)
                 End If
-                ' A cancel between setup steps ends the run here without any further callback.
-                If _internalCancellationToken.IsCancellationRequested Then Exit Sub
+                ' A cancel between setup steps ends the run here and reports OnAborted.
+                If _internalCancellationToken.IsCancellationRequested Then
+                    _callback.OnAborted()
+                    Exit Sub
+                End If
                 _callback.OnProgress("Starting to run application workflow")
                 Dim activeProfile As String
                 If String.IsNullOrEmpty(profilePath) Then
@@ -128,7 +133,10 @@ Public Class RunRemoteActivityTask
                     _application.ActivateProfile(profilePath, False, False)
                     _application.ApplicationSettings.ActiveProfile = activeProfile
                 End If
-                If _internalCancellationToken.IsCancellationRequested Then Exit Sub
+                If _internalCancellationToken.IsCancellationRequested Then
+                    _callback.OnAborted()
+                    Exit Sub
+                End If
                 ' The profile needs at least one entry under Modes.Activities before a named
                 ' activity is looked up.
                 If CType(_application.Profile.Root.Modes.Properties.Activities, ProfileSection).Children.Count = 0 Then
@@ -141,7 +149,10 @@ Public Class RunRemoteActivityTask
                     msg.AppendLine(activityRef)
                     Throw New UserFriendlyException(msg.ToString)
                 End If
-                If _internalCancellationToken.IsCancellationRequested Then Exit Sub
+                If _internalCancellationToken.IsCancellationRequested Then
+                    _callback.OnAborted()
+                    Exit Sub
+                End If
                 ' The token is handed to the workflow, so an abort during the run ends it through
                 ' the abort callback below.
                 _application.RunApplicationWorkflow(activityRef,
@@ -172,10 +183,11 @@ Public Class RunRemoteActivityTask
             Catch
                 Throw
             Finally
-                ' Services are torn down even when profile or activity checks throw.
+                ' Services are torn down and the application disposed even when profile or
+                ' activity checks throw or a cancel ends the run early.
                 Me.TerminateServices()
+                _application.Dispose()
             End Try
-            _application.Dispose()
         End Using
     End Sub
 #End Region
