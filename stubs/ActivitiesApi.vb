@@ -24,10 +24,7 @@ Namespace SolbeLia.CustomWorks.Activities.Api
             _values = New Dictionary(Of String, String)(values)
         End Sub
 
-        Default Public Property Item(name As String) As String
-            Get
-                Return _values(name)
-            End Get
+        Default Public WriteOnly Property Item(name As String) As String
             Set(value As String)
                 _values(name) = value
             End Set
