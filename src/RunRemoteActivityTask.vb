@@ -234,8 +234,8 @@ Public Class RunRemoteActivityTask
 
     Sub OnCompleted()
     End Sub
-    Sub OnError(error1 As Exception)
-        _callback.OnError(error1.Message)
+    Sub OnError(ex As Exception)
+        _callback.OnError(ex.Message)
     End Sub
 
     Sub OnNext(value As IFeed)
