@@ -96,7 +96,7 @@ Public Class RunRemoteActivityTask
         _application = New Application(Me)
         ' Feeds at Verbose level or lower are passed on as progress messages until the Using block
         ' ends.
-        Using _application.Where(Function(f) f.Level <= FeedLevel.Verbose).Select(Function(f) f).Subscribe(
+        Using _application.Where(Function(f) f.Level <= FeedLevel.Verbose).Subscribe(
                 Sub(feed)
                     _callback.OnProgress(feed.Message)
                 End Sub)
