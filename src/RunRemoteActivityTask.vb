@@ -195,7 +195,6 @@ Public Class RunRemoteActivityTask
 #Region "Interfaces"
 #Region "Interface IApplicationHost"
     Private Sub InitializeServices() Implements IApplicationHost.InitializeServices
-        Dim pt = GetType(IPresenter)
         _application.InitializeServices()
         _modeFactory = New CallingAssemblyModeFactory(_application)
         _modeFactory.Initialize(NameOf(RunRemoteActivityTask))

@@ -432,8 +432,6 @@ Public Class WorkflowActivityService
         Dim evidence As System.Security.Policy.Evidence
         evidence = New System.Security.Policy.Evidence(System.AppDomain.CurrentDomain.Evidence)
 
-        Dim setup As New AppDomainSetup
-
         ' Each worker owns one domain at a time, and task code runs through the proxy created in
         ' it rather than in the service's own domain. The evidence is copied from the service's
         ' domain.

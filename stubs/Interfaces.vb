@@ -9,9 +9,6 @@ Namespace SolbeLia.Interfaces.Application
     Public Interface IApplicationModeDescriptor
     End Interface
 
-    Public Interface IPresenter
-    End Interface
-
     Public Interface IApplicationHost
         Sub InitializeServices()
         Sub TerminateServices()
